@@ -74,8 +74,8 @@ Public Class Form1
                             HT.Remove(Val)
                             ListBox1.Items.Remove(Val)
                             SendAll(OnlineList())
-                            Th.Abort() ''中止這個執行緒
                             Sck.Close() ''關掉Client的Socket聯機
+                            Th.Abort() ''中止這個執行緒
                         End If
                     Case "1"
                         SendAll(Recv) ''廣播訊息到所有連線，此第二訊息之後皆是傳遞給所有人的訊息
