@@ -47,7 +47,7 @@ Public Class Form1Tests
         Close(Form)
     End Sub
 
-    ''顯示Form1，如使用者般輸入127.0.0.1與空的Port後啟動伺服器
+    ''顯示Form1，如使用者般輸入127.0.0.1與未使用的Port後啟動伺服器
     Private Shared Function Open() As Form1
         Dim Free As New TcpListener(IPAddress.Loopback, 0)
         Free.Start()
