@@ -421,7 +421,7 @@ namespace PassImage
                     }
                     else
                     {
-                        Label5.Text = message;
+                        Invoke((MethodInvoker)(() => Label5.Text = message));
                         Send(Encoding.Default.GetBytes("OK"));
                     }
                 }
@@ -429,7 +429,7 @@ namespace PassImage
                 {
                     var fileName = Path.GetFileName(Label5.Text);
                     MyProject.Computer.FileSystem.WriteAllBytes(fileName, bytes, false);
-                    PictureBox1.Image = new Bitmap(fileName);
+                    Invoke((MethodInvoker)(() => PictureBox1.Image = new Bitmap(new MemoryStream(bytes))));
                 }
             }
         }
@@ -438,6 +438,11 @@ namespace PassImage
         {
             if (OpenFileDialog1.ShowDialog() == DialogResult.OK)
             {
+                if (new FileInfo(OpenFileDialog1.FileName).Length > 65507)
+                {
+                    MessageBox.Show("影像須小於64KB，才能以一個UDP封包傳送");
+                    return;
+                }
                 TextBox4.Text = OpenFileDialog1.FileName;
                 byte[] bytes = Encoding.Default.GetBytes(OpenFileDialog1.SafeFileName);
                 Send(bytes);
@@ -449,8 +454,14 @@ namespace PassImage
             var address = TextBox2.Text;
             int port = checked((int)Math.Round(Conversion.Val(TextBox3.Text)));
             var udp = new UdpClient(address, port);
-            udp.Send(B, B.Length);
-            udp.Close();
+            try
+            {
+                udp.Send(B, B.Length);
+            }
+            finally
+            {
+                udp.Close();
+            }
         }
 
         private void Form1_FormClosing(object sender, FormClosingEventArgs e)

@@ -2,6 +2,7 @@ using System;
 using System.Drawing;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using System.Net;
 using System.Net.Sockets;
 using System.Reflection;
@@ -68,6 +69,33 @@ namespace PassImage.Tests
         }
 
         [Fact]
+        public void APictureTooBigForOneDatagramIsRefused()
+        {
+            var file = Path.Combine(Path.GetTempPath(), Guid.NewGuid() + ".bmp");
+            File.WriteAllBytes(file, new byte[70000]);
+            using (var peer = Peer())
+            {
+                int port;
+                var form = Open(peer, out port);
+                try
+                {
+                    form.Invoke((MethodInvoker)(() => form.OpenFileDialog1.FileName = file));
+                    form.BeginInvoke((MethodInvoker)form.Button2.PerformClick);
+                    Accept(form);
+                    Accept(form);
+                    Assert.Equal("", form.TextBox4.Text);
+                    peer.Client.ReceiveTimeout = 1000;
+                    Assert.Throws<SocketException>(() => Receive(peer));
+                }
+                finally
+                {
+                    Close(form);
+                    File.Delete(file);
+                }
+            }
+        }
+
+        [Fact]
         public void ClosingEndsTheListenerAndFreesItsPort()
         {
             using (var peer = Peer())
@@ -113,6 +141,16 @@ namespace PassImage.Tests
         private static void Close(Form1 form)
         {
             form.Invoke((MethodInvoker)form.Close);
+        }
+
+        // Presses the default button of the dialog or message box that Form1 shows, a moment after it shows, as a user would.
+        private static void Accept(Form1 form)
+        {
+            Form shown = null;
+            WaitFor(() => (shown = (Form)form.Invoke(new Func<Form>(() =>
+                Application.OpenForms.Cast<Form>().FirstOrDefault(f => f != form && f.Visible && f.AcceptButton != null)))) != null);
+            Thread.Sleep(1000);
+            form.Invoke((MethodInvoker)shown.AcceptButton.PerformClick);
         }
 
         private static object Field(Form1 form, string name)
