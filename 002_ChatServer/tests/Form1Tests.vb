@@ -20,6 +20,20 @@ Public Class Form1Tests
     End Sub
 
     <Fact>
+    Public Sub ClientsConnectingTogetherAreEachServed()
+        Dim Form As Form1 = Open()
+        Dim Clients() As TcpClient = Enumerable.Range(0, 10).Select(Function(i) Connect(Form)).ToArray()
+        For i As Integer = 0 To 9
+            Send(Clients(i), "0u" & i)
+        Next
+        Assert.Equal(Enumerable.Range(0, 10).Select(Function(i) "u" & i), Users(Form))
+        For Each Client As TcpClient In Clients
+            Client.Close()
+        Next
+        Close(Form)
+    End Sub
+
+    <Fact>
     Public Sub LogOutTakesOnlyOnesOwnName()
         Dim Form As Form1 = Open()
         Using Alice As TcpClient = LogIn(Form, "alice"), Bob As TcpClient = LogIn(Form, "bob")
