@@ -1,5 +1,4 @@
 using System;
-using System.Collections.Generic;
 using System.ComponentModel;
 using System.Diagnostics;
 using System.Drawing;
@@ -68,43 +67,7 @@ namespace PassImage
         {
             base.FormClosing += new FormClosingEventHandler(this.Form1_FormClosing);
             base.Load += new EventHandler(this.Form1_Load);
-            __ENCAddToList(this);
             InitializeComponent();
-        }
-
-        private static List<WeakReference> __ENCList = new List<WeakReference>();
-
-        [DebuggerNonUserCode]
-        private static void __ENCAddToList(object value)
-        {
-            int num2;
-            List<WeakReference> obj = __ENCList;
-            bool flag = false;
-            try
-            {
-                Monitor.Enter(obj, ref flag);
-                if (__ENCList.Count == __ENCList.Capacity)
-                {
-                    int num = 0;
-                    int num3 = checked(__ENCList.Count - 1);
-                    for (num2 = 0; num2 <= num3; num2++)
-                    {
-                        if (__ENCList[num2].IsAlive)
-                        {
-                            if (num2 != num)
-                                __ENCList[num] = __ENCList[num2];
-                            checked { ++num; }
-                        }
-                    }
-                    __ENCList.RemoveRange(num, checked(__ENCList.Count - num));
-                    __ENCList.Capacity = __ENCList.Count;
-                }
-                __ENCList.Add(new WeakReference(RuntimeHelpers.GetObjectValue(value)));
-            }
-            finally
-            {
-                if (flag) Monitor.Exit(obj);
-            }
         }
 
         [DebuggerNonUserCode]
