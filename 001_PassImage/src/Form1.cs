@@ -367,17 +367,16 @@ namespace PassImage
 
         private void Listen()
         {
-            IPEndPoint remote;
             int port = Conversions.ToInteger(TextBox1.Text);
             U = new UdpClient(port);
-            remote = new IPEndPoint(IPAddress.Parse(MyIP()), port);
+            IPEndPoint remote = new IPEndPoint(IPAddress.Parse(MyIP()), port);
             while (true)
             {
                 byte[] bytes = U.Receive(ref remote);
                 if (bytes.Length < 255)
                 {
                     var message = Encoding.Default.GetString(bytes);
-                    if (Operators.CompareString(message, "OK", false) == 0)
+                    if (message == "OK")
                     {
                         bytes = MyProject.Computer.FileSystem.ReadAllBytes(TextBox4.Text);
                         Send(bytes);
@@ -434,10 +433,8 @@ namespace PassImage
                 U.Close();
                 Th.Abort();
             }
-            catch (Exception ex)
+            catch (Exception)
             {
-                ProjectData.SetProjectError(ex);
-                ProjectData.ClearProjectError();
             }
         }
 
