@@ -3,8 +3,6 @@ using System.CodeDom.Compiler;
 using System.ComponentModel;
 using System.Configuration;
 using System.Diagnostics;
-using System.Runtime.CompilerServices;
-using System.Threading;
 using Microsoft.VisualBasic;
 using Microsoft.VisualBasic.CompilerServices;
 
@@ -15,7 +13,7 @@ namespace PassImage.My
     {
         private static bool addedHandler;
 
-        private static object addedHandlerLockObject = RuntimeHelpers.GetObjectValue(new object());
+        private static object addedHandlerLockObject = new object();
 
         private static MySettings defaultInstance = (MySettings)SettingsBase.Synchronized(new MySettings());
 
@@ -37,21 +35,13 @@ namespace PassImage.My
             {
                 if (!addedHandler)
                 {
-                    object addedHandlerLockObject = MySettings.addedHandlerLockObject;
-                    ObjectFlowControl.CheckForSyncLockOnValueType(addedHandlerLockObject);
-                    bool lockTaken = false;
-                    try
+                    lock (addedHandlerLockObject)
                     {
-                        Monitor.Enter(addedHandlerLockObject, ref lockTaken);
                         if (!addedHandler)
                         {
                             MyProject.Application.Shutdown += new Microsoft.VisualBasic.ApplicationServices.ShutdownEventHandler(AutoSaveSettings);
                             addedHandler = true;
                         }
-                    }
-                    finally
-                    {
-                        if (lockTaken) Monitor.Exit(addedHandlerLockObject);
                     }
                 }
                 return defaultInstance;
