@@ -71,12 +71,12 @@ Public Class Form1
                     Select Case CMD
                         Case "0"
                             HT.Add(Val, Sck) ''將使用者新增到使用者管理集合中，Val為暱稱
-                            Invoke(New MethodInvoker(Sub() ListBox1.Items.Add(Val))) ''通知在列表框顯示使用者暱稱
+                            Invoke(New MethodInvoker(Sub() Listbox1.Items.Add(Val))) ''通知在列表框顯示使用者暱稱
                             SendAll(OnlineList()) ''發送所有線上名單給所有人
                         Case "9"
                             If HT(Val) Is Sck Then ''只能移除自己的暱稱
                                 HT.Remove(Val)
-                                Invoke(New MethodInvoker(Sub() ListBox1.Items.Remove(Val)))
+                                Invoke(New MethodInvoker(Sub() Listbox1.Items.Remove(Val)))
                                 SendAll(OnlineList())
                                 Sck.Close() ''關掉Client的Socket聯機
                                 Th.Abort() ''中止這個執行緒
@@ -103,7 +103,7 @@ Public Class Form1
             Next
             For Each Name As String In Names
                 HT.Remove(Name)
-                Invoke(New MethodInvoker(Sub() ListBox1.Items.Remove(Name)))
+                Invoke(New MethodInvoker(Sub() Listbox1.Items.Remove(Name)))
             Next
             Sck.Close()
             If Names.Count > 0 Then SendAll(OnlineList())
@@ -112,9 +112,9 @@ Public Class Form1
 
     Private Function OnlineList() As String
         Dim Str As String = "L" ''L代說線上名單
-        For a As Integer = 0 To ListBox1.Items.Count - 1
-            Str += ListBox1.Items(a)
-            If a < ListBox1.Items.Count - 1 Then Str += ","
+        For a As Integer = 0 To Listbox1.Items.Count - 1
+            Str += Listbox1.Items(a)
+            If a < Listbox1.Items.Count - 1 Then Str += ","
         Next
         Return Str
     End Function
